@@ -44,6 +44,8 @@ Public Class Form1
         While True
             If io.ctlOscInput(ctlOscInput, 0) <> 0 Then
                 MsgBox("受信失敗")
+                g1.Dispose()
+                g2.Dispose()
                 Exit Sub
             End If
             Dim j As Integer
@@ -94,8 +96,12 @@ Public Class Form1
             g1.DrawLine(Pens.White, (i2 - 1) * divider, 256 - (data1(i2 - 1) >> 2), i2 * divider, 256 - (data1(i2) >> 2))
             g2.DrawLine(Pens.White, (i2 - 1) * divider, 256 - data2(i2 - 1), i2 * divider, 256 - data2(i2))
             If i2 * divider >= picMon1.Width Then
+                g1.Dispose()
+                g2.Dispose()
                 Exit Sub
             End If
         Next
+        g1.Dispose()
+        g2.Dispose()
     End Sub
 End Class
