@@ -89,13 +89,13 @@ Public Class Form1
         g1.Clear(Color.Black)
         g2.Clear(Color.Black)
         ' At 4 pixels per point, the 500-pixel box shows 125 points before drawing stops.
-        Dim divider As Integer = 4
+        Dim pixelsPerPoint As Integer = 4
         For i2 = 1 To s - 1
             ' Shifting right by 2 maps 0..1023 onto 0..255, so 1023 is drawn at y = 1 in the
             ' 258-pixel box.
-            g1.DrawLine(Pens.White, (i2 - 1) * divider, 256 - (data1(i2 - 1) >> 2), i2 * divider, 256 - (data1(i2) >> 2))
-            g2.DrawLine(Pens.White, (i2 - 1) * divider, 256 - data2(i2 - 1), i2 * divider, 256 - data2(i2))
-            If i2 * divider >= picMon1.Width Then
+            g1.DrawLine(Pens.White, (i2 - 1) * pixelsPerPoint, 256 - (data1(i2 - 1) >> 2), i2 * pixelsPerPoint, 256 - (data1(i2) >> 2))
+            g2.DrawLine(Pens.White, (i2 - 1) * pixelsPerPoint, 256 - data2(i2 - 1), i2 * pixelsPerPoint, 256 - data2(i2))
+            If i2 * pixelsPerPoint >= picMon1.Width Then
                 g1.Dispose()
                 g2.Dispose()
                 Exit Sub
